@@ -104,10 +104,10 @@ Partial Public Class VMwareAgent
                 vmClient.Disconnect()
 
             End If
-
+            Return True
 
         Catch ex As Exception
-
+            Return False
         End Try
     End Function
 
