@@ -270,7 +270,10 @@ Partial Public Class VMwareAgent
             If Not String.IsNullOrEmpty(InstanceUUID) Then
                 vmItem = getVMByInstanceUUID(InstanceUUID)
                 If Not IsNothing(vmItem) Then
-                    getFileInfoFromFileInGuest(vmItem, Path, Credential)
+                    Dim guestFile As GuestFileInfo = getFileInfoFromFileInGuest(vmItem, Path, Credential)
+                    If Not IsNothing(guestFile) Then
+                        Return New RemoteFileInfo With {.FullPath = Path, .Size = guestFile.Size, .ModificationTime = guestFile.ModificationTime.GetValueOrDefault}
+                    End If
                 End If
             End If
         Catch ex As Exception
