@@ -248,8 +248,11 @@ Partial Public Class VMwareAgent
             ' LatestPage holds at most this many of the newest events.
             historyCollector.SetCollectorPageSize(1000)
             Dim events() As [Event] = historyCollector.LatestPage
+            Dim eventTexts As New List(Of String)
             For Each MyEvent As [Event] In events
+                eventTexts.Add(MyEvent.FullFormattedMessage)
             Next
+            Return eventTexts
 
 
 
@@ -611,10 +614,13 @@ Partial Public Class VMwareAgent
                 Dim mySnapshots As List(Of vmSnapshotInfo) = New List(Of vmSnapshotInfo)
                 Dim mySnapshotID As String = myGuestSnapshot.Value.ToString
                 mySnapshots = getCurrentSnapshotByVMUUID(UUID)
+                result.Status = True
+                result.StatusText = mySnapshotID
+                Return result
 
             Else
                 result.Status = False
-                result.StatusText = "No Snapshot Name applied."
+                result.StatusText = "Could not find Virtual Machine by InstanceUUID " & UUID
                 Return result
             End If
 

@@ -26,6 +26,7 @@ Partial Public Class VMwareAgent
                 ' giving a quiet install that suppresses the automatic reboot.
                 Dim options As String = "/S /v""/qn REBOOT=R"""
                 vm.UpgradeTools(options)
+                Result = True
                 ' The view is fetched again so that ToolsStatus is read after the upgrade call,
                 ' not from the view taken before it.
                 vm = getVMByInstanceUUID(UUID)
@@ -38,6 +39,7 @@ Partial Public Class VMwareAgent
         Finally
             vm = Nothing
         End Try
+        Return Result
     End Function
 
     Public Function getAllFolders()
