@@ -406,17 +406,19 @@ Partial Public Class VMwareAgent
         Try
 
             Dim CurrentHost As HostSystem
+            Dim hostNetworks As New List(Of vmNetwork)
             CurrentHost = getHostByUUID(HostUUID)
             If Not IsNothing(CurrentHost) Then
                 For Each vS As HostVirtualSwitch In CurrentHost.Config.Network.Vswitch
 
                 Next
                 For Each pG As HostPortGroup In CurrentHost.Config.Network.Portgroup
-
+                    hostNetworks.Add(New vmNetwork With {.Name = pG.Spec.Name, .VSwitchName = pG.Spec.VswitchName, .VlanId = pG.Spec.VlanId})
                 Next
 
 
             End If
+            Return hostNetworks
         Catch ex As Exception
 
         End Try

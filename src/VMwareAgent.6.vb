@@ -577,7 +577,10 @@ Partial Public Class VMwareAgent
             ' Catch.
             For Each dsFile In searchRes.File
                 myDatastoreSize = myDatastoreSize + dsFile.FileSize
+                myDatastoreFiles.DataString.Add(dsFile.Path)
             Next
+            myDatastoreFiles.Status = True
+            myDatastoreFiles.StatusText = myDatastoreSize.ToString
             Return myDatastoreFiles
         Catch ex As Exception
             myDatastoreFiles.Status = False
