@@ -4,7 +4,6 @@ Imports System.Collections.Specialized
 Imports System.Xml.Serialization
 
 Public Enum CommunicationProtocol
-    http
     https
 End Enum
 

@@ -5,7 +5,6 @@ Imports System.Xml.Serialization
 
 Public Class Description
     <XmlAttribute> Public Property Label As String
-    <XmlAttribute> Public Property Summary As String
 End Class
 
 Public Class ElementDescription
@@ -18,9 +17,7 @@ Public Class Tag
 End Class
 
 Public Enum ManagedEntityStatus
-    gray
     green
-    yellow
     red
 End Enum
 
@@ -174,8 +171,6 @@ Public Class GuestNicInfo
 End Class
 
 Public Class GuestDiskInfo
-    Public Property DiskPath As String
-    Public Property Capacity As Long
 End Class
 
 Public Class VirtualMachineSnapshotInfo
@@ -204,7 +199,6 @@ End Class
 
 Public Class VirtualMachineFileLayoutSnapshotLayout
     Public Property Key As ManagedObjectReference
-    Public Property SnapshotFile As String()
 End Class
 
 Public Class VirtualMachineFileLayoutEx
@@ -213,7 +207,6 @@ Public Class VirtualMachineFileLayoutEx
 End Class
 
 Public Class VirtualMachineFileLayoutExFileInfo
-    Public Property Key As Integer
     Public Property Name As String
     Public Property Type As String
     Public Property Size As Long
@@ -225,27 +218,22 @@ Public Class VirtualMachineFileLayoutExSnapshotLayout
 End Class
 
 Public Class VirtualMachineFileLayoutExDiskLayout
-    Public Property Key As Integer
     Public Property Chain As New List(Of VirtualMachineFileLayoutExDiskUnit)
 End Class
 
 Public Class VirtualMachineFileLayoutExDiskUnit
-    Public Property FileKey As Integer()
 End Class
 #End Region
 
 #Region "Hosts"
 Public Enum HostSystemPowerState
-    poweredOff
     poweredOn
     standBy
-    unknown
 End Enum
 
 Public Enum HostSystemConnectionState
     connected
     disconnected
-    notResponding
 End Enum
 
 Public Class HostSystem
@@ -319,8 +307,6 @@ End Class
 
 <XmlInclude(GetType(HostStorageElementInfo))>
 Public Class HostHardwareElementInfo
-    Public Property Name As String
-    Public Property Status As ElementDescription
 End Class
 
 Public Class HostStorageElementInfo
@@ -346,7 +332,6 @@ Public Class HostNetworkInfo
 End Class
 
 Public Class HostVirtualSwitch
-    Public Property Name As String
 End Class
 
 Public Class HostPortGroup
@@ -371,7 +356,6 @@ Public Class PhysicalNicLinkInfo
 End Class
 
 Public Class HostVirtualNic
-    Public Property Device As String
     Public Property Spec As HostVirtualNicSpec
 End Class
 
@@ -401,7 +385,6 @@ End Class
 
 Public Class DatastoreSummary
     Public Property Datastore As ManagedObjectReference
-    Public Property Name As String
     Public Property Url As String
     Public Property Capacity As Long
     Public Property FreeSpace As Long
@@ -416,7 +399,6 @@ End Class
 
 Public Class NetworkSummary
     Public Property Network As ManagedObjectReference
-    Public Property Name As String
 End Class
 
 Public Class Datacenter

@@ -64,7 +64,6 @@ End Class
 Public Enum GuestFileType
     file
     directory
-    symlink
 End Enum
 
 Public Class GuestFileInfo
@@ -84,7 +83,6 @@ Public Class GuestFileAttributes
 End Class
 
 Public Class FileTransferInformation
-    Public Property Size As Long
     Public Property Url As String
 End Class
 
@@ -129,8 +127,6 @@ Public Class [Event]
 End Class
 
 Public Enum EventFilterSpecRecursionOption
-    self
-    children
     all
 End Enum
 
@@ -179,11 +175,6 @@ End Class
 #Region "Performance"
 Public Enum PerfSummaryType
     average
-    maximum
-    minimum
-    latest
-    summation
-    none
 End Enum
 
 Public Class PerfCounterInfo
@@ -200,8 +191,6 @@ Public Class PerfMetricId
 End Class
 
 Public Class PerfProviderSummary
-    Public Property Entity As ManagedObjectReference
-    Public Property RefreshRate As Integer?
 End Class
 
 Public Class PerfQuerySpec
@@ -215,7 +204,6 @@ Public Class PerfQuerySpec
 End Class
 
 Public Class PerfEntityMetricBase
-    Public Property Entity As ManagedObjectReference
 End Class
 
 Public Class PerfEntityMetric
@@ -224,7 +212,6 @@ Public Class PerfEntityMetric
 End Class
 
 Public Class PerfMetricSeries
-    Public Property Id As PerfMetricId
 End Class
 
 Public Class PerfMetricIntSeries
@@ -241,7 +228,7 @@ Public Class PerformanceManager
 
     Public Function QueryPerfProviderSummary(entity As ManagedObjectReference) As PerfProviderSummary
         Client.Session()
-        Return New PerfProviderSummary With {.Entity = entity, .RefreshRate = 20}
+        Return New PerfProviderSummary
     End Function
 
     Public Function QueryAvailablePerfMetric(entity As ManagedObjectReference, beginTime As DateTime?, endTime As DateTime?, intervalId As Integer?) As PerfMetricId()
@@ -308,7 +295,6 @@ Public Class DatastoreFileInfo
 End Class
 
 Public Class HostDatastoreBrowserSearchResults
-    Public Property FolderPath As String
     ''' <summary>Nothing when no file matched.</summary>
     Public Property File As DatastoreFileInfo()
 End Class

@@ -239,11 +239,10 @@ Public Class StandInVCenter
         vm.Snapshot.CurrentSnapshot = snapshotRef
 
         Dim fileName = "[" & vm.Summary.Config.VmPathName.Split("]"c)(0).TrimStart("["c) & "] " & vm.Name & "/" & vm.Name & "-Snapshot" & NextId & ".vmsn"
-        Dim fileKey = vm.LayoutEx.File.Count
-        vm.LayoutEx.File.Add(New VirtualMachineFileLayoutExFileInfo With {.Key = fileKey, .Name = fileName, .Type = "snapshotData"})
-        vm.Layout.Snapshot.Add(New VirtualMachineFileLayoutSnapshotLayout With {.Key = snapshotRef, .SnapshotFile = {fileName}})
+        vm.LayoutEx.File.Add(New VirtualMachineFileLayoutExFileInfo With {.Name = fileName, .Type = "snapshotData"})
+        vm.Layout.Snapshot.Add(New VirtualMachineFileLayoutSnapshotLayout With {.Key = snapshotRef})
         Dim disks = vm.Config.Hardware.Device.OfType(Of VirtualDisk).Select(Function(d) New VirtualMachineFileLayoutExDiskLayout With {
-            .Key = d.Key, .Chain = New List(Of VirtualMachineFileLayoutExDiskUnit) From {New VirtualMachineFileLayoutExDiskUnit With {.FileKey = {fileKey}}}})
+            .Chain = New List(Of VirtualMachineFileLayoutExDiskUnit) From {New VirtualMachineFileLayoutExDiskUnit}})
         vm.LayoutEx.Snapshot.Add(New VirtualMachineFileLayoutExSnapshotLayout With {.Key = snapshotRef, .Disk = disks.ToList()})
         Record(client.UserName, "CreateSnapshot " & name & " on " & vm.Name)
         Return snapshotRef
@@ -353,7 +352,7 @@ Public Class StandInVCenter
     Friend Function TransferFromGuest(vmRef As ManagedObjectReference, auth As NamePasswordAuthentication, guestFilePath As String) As FileTransferInformation
         Dim local = GuestPath(vmRef, auth, guestFilePath)
         If Not File.Exists(local) Then Throw New VimException("File " & guestFilePath & " was not found.")
-        Return New FileTransferInformation With {.Url = TransferUrl(local, False), .Size = New FileInfo(local).Length}
+        Return New FileTransferInformation With {.Url = TransferUrl(local, False)}
     End Function
 
     ''' <summary>A URL of this stand-in's HttpListener for that guest file; a PUT writes it, a GET reads it.</summary>
@@ -406,10 +405,10 @@ Public Class StandInVCenter
 #Region "Performance and storage"
     ''' <summary>One PerfEntityMetric per spec, holding the newest MaxSample values of each asked series.</summary>
     Friend Function QueryPerf(specs As PerfQuerySpec()) As PerfEntityMetricBase()
-        Return specs.Select(Function(spec) New PerfEntityMetric With {.Entity = spec.Entity, .Value = spec.MetricId.Select(
+        Return specs.Select(Function(spec) New PerfEntityMetric With {.Value = spec.MetricId.Select(
             Function(id) As PerfMetricSeries
                 Dim values = Inventory.PerfSeries.Where(Function(s) s.Entity = spec.Entity.Value AndAlso s.CounterId = id.CounterId AndAlso s.Instance = id.Instance).SelectMany(Function(s) s.Values).ToList()
-                Return New PerfMetricIntSeries With {.Id = id, .Value = values.Skip(Math.Max(0, values.Count - If(spec.MaxSample, values.Count))).ToArray()}
+                Return New PerfMetricIntSeries With {.Value = values.Skip(Math.Max(0, values.Count - If(spec.MaxSample, values.Count))).ToArray()}
             End Function).ToArray()}).ToArray()
     End Function
 
@@ -425,7 +424,7 @@ Public Class StandInVCenter
             f.Path.Substring(0, Math.Max(0, f.Path.LastIndexOf("/"c))) = folder).Select(
             Function(f) New DatastoreFileInfo With {.Path = f.Path.Substring(f.Path.LastIndexOf("/"c) + 1), .FileSize = f.Size}).Where(
             Function(f) kinds.Any(Function(k) f.Path.EndsWith(k, StringComparison.OrdinalIgnoreCase)) AndAlso patterns.Any(Function(p) Regex.IsMatch(f.Path, p, options))).ToArray()
-        Return New HostDatastoreBrowserSearchResults With {.FolderPath = datastorePath, .File = If(found.Length > 0, found, Nothing)}
+        Return New HostDatastoreBrowserSearchResults With {.File = If(found.Length > 0, found, Nothing)}
     End Function
 #End Region
 
