@@ -409,7 +409,7 @@ Partial Public Class VMwareAgent
             ' The stopwatch spans only the lookup round trip, and that is what response reports in
             ' milliseconds.
             Dim sw = Stopwatch.StartNew()
-            vmFilter.Add("Summary.Datastore", DataStore)
+            vmFilter.Add("Summary.Datastore", "^" & Regex.Escape(DataStore) & "$")
             DataStores = vmClient.FindEntityViews(GetType(Datastore), Nothing, vmFilter, Nothing)
             sw.Stop()
             If Not IsNothing(DataStores) Then

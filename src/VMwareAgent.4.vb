@@ -11,7 +11,7 @@ Partial Public Class VMwareAgent
         Dim MyVMs As New List(Of EntityViewBase)
         Dim myFilter As New Specialized.NameValueCollection
         Try
-            myFilter.Add("Summary.Vm", vmID)
+            myFilter.Add("Summary.Vm", "^" & Regex.Escape(vmID) & "$")
             MyVMs = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, myFilter, Nothing)
             If Not IsNothing(MyVMs) Then
                 Return MyVMs(0)
@@ -118,7 +118,7 @@ Partial Public Class VMwareAgent
         Dim MyNetworks As New List(Of EntityViewBase)
         Dim myFilter As New Specialized.NameValueCollection
         Try
-            myFilter.Add("Summary.Network", vmNetworkMoref)
+            myFilter.Add("Summary.Network", "^" & Regex.Escape(vmNetworkMoref) & "$")
             MyNetworks = vmClient.FindEntityViews(GetType(Network), Nothing, myFilter, Nothing)
             If Not IsNothing(MyNetworks) Then
                 Return MyNetworks(0)
@@ -367,7 +367,7 @@ Partial Public Class VMwareAgent
         Dim MyVMs As New List(Of EntityViewBase)
         Dim myFilter As New Specialized.NameValueCollection
         Try
-            myFilter.Add("Summary.Config.Name", Hostname)
+            myFilter.Add("Summary.Config.Name", "^" & Regex.Escape(Hostname) & "$")
             MyVMs = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, myFilter, Nothing)
             If Not IsNothing(MyVMs) Then
                 Return MyVMs(0)

@@ -108,7 +108,7 @@ Partial Public Class VMwareAgent
             getCounterFromPerfCounterListByCounterEntity("cpu.usage.percent.average", perfCounters)
 
             Dim counters = getCounterFromPerfCounterListByCounterEntity("net.usage.kiloBytesPerSecond.average", perfCounters)
-            ' Throws when no net counter matched; the catch swallows it. Only the first metric
+            ' Throws when no net counter matched; the catch reports it. Only the first metric
             ' with that counter id is used, whatever its instance.
             Dim metricID As PerfMetricId = returnMetricIDFromList(perfMetrics, counters(0).Key)
 
@@ -126,10 +126,11 @@ Partial Public Class VMwareAgent
             perfEntityMetrics = vPerfMgr.QueryPerf(pqSpec).ToList()
 
             ' Reads the first series of the first entity. A non-integer series makes the cast
-            ' throw, and the catch swallows it.
+            ' throw, and the catch reports it.
             Dim values = CType(CType(perfEntityMetrics(0), PerfEntityMetric).Value(0), PerfMetricIntSeries)
+            Return values
         Catch ex As Exception
-
+            RaiseEvent ErrorMessage(ex.Message.ToString)
         End Try
     End Function
 #End Region
@@ -215,11 +216,12 @@ Partial Public Class VMwareAgent
 
             For Each tmpData In perfEntityMetrics
                 For i = 0 To (CType(CType(tmpData, PerfEntityMetric).Value(0), PerfMetricIntSeries).Value.Count() - 1)
-                    Dim ActualCounter = CounterMapByEntity(i)
+                    Dim ActualCounter = CounterMapByEntity(perfEntityMetrics.IndexOf(tmpData))
                 Next
             Next
 
         Catch ex As Exception
+            RaiseEvent ErrorMessage(ex.Message.ToString)
 
         End Try
     End Function
@@ -313,7 +315,7 @@ Partial Public Class VMwareAgent
         Dim HostCollection As New List(Of EntityViewBase)
         Dim searchFilter As New Specialized.NameValueCollection
         Try
-            searchFilter.Add("Summary.Host", HostID)
+            searchFilter.Add("Summary.Host", "^" & Regex.Escape(HostID) & "$")
             HostCollection = vmClient.FindEntityViews(GetType(HostSystem), Nothing, searchFilter, Nothing)
             If Not IsNothing(HostCollection) Then
                 Return HostCollection(0)
@@ -547,14 +549,14 @@ Partial Public Class VMwareAgent
                         RetValue.StatusText = "OK"
                         RetValue.Value = 1
                         RetValue.ResponseTime = sw.ElapsedMilliseconds
-                        RetValue.DataLoss = 100
+                        RetValue.DataLoss = 0
                     Else
                         sw.Stop()
                         RetValue.Status = False
                         RetValue.StatusText = "Host Disconnected"
                         RetValue.Value = 0
                         RetValue.ResponseTime = sw.ElapsedMilliseconds
-                        RetValue.DataLoss = 0
+                        RetValue.DataLoss = 100
                     End If
                 Else
                     sw.Stop()
@@ -562,7 +564,7 @@ Partial Public Class VMwareAgent
                     RetValue.StatusText = "Host not Powered On"
                     RetValue.Value = 0
                     RetValue.ResponseTime = sw.ElapsedMilliseconds
-                    RetValue.DataLoss = 0
+                    RetValue.DataLoss = 100
                 End If
             Else
                 sw.Stop()
@@ -570,7 +572,7 @@ Partial Public Class VMwareAgent
                 RetValue.StatusText = "Could Not get Information about Host UUID : " & HostUUID
                 RetValue.Value = 0
                 RetValue.ResponseTime = sw.ElapsedMilliseconds
-                RetValue.DataLoss = 0
+                RetValue.DataLoss = 100
             End If
             Return RetValue
         Catch ex As Exception
@@ -578,7 +580,7 @@ Partial Public Class VMwareAgent
             RetValue.StatusText = "Error in getHostAvailabilityStatusByHostUUID " & ex.Message.ToString
             RetValue.Value = 0
             RetValue.ResponseTime = 0
-            RetValue.DataLoss = 0
+            RetValue.DataLoss = 100
             Return RetValue
         Finally
             FoundHost = Nothing

@@ -248,6 +248,7 @@ Partial Public Class VMwareAgent
             ' LatestPage holds at most this many of the newest events.
             historyCollector.SetCollectorPageSize(1000)
             Dim events() As [Event] = historyCollector.LatestPage
+            historyCollector.DestroyCollector()
             Dim eventTexts As New List(Of String)
             For Each MyEvent As [Event] In events
                 eventTexts.Add(MyEvent.FullFormattedMessage)
@@ -272,9 +273,11 @@ Partial Public Class VMwareAgent
             myGuests = getVMsByState("")
             For Each guest As vmGuest In myGuests
                 If guest.vmSnapshot = True Then
-                    ' AddRange throws on Nothing, which ends the loop and returns the snapshots
-                    ' gathered so far.
-                    mySnapshots.AddRange(getCurrentSnapshotsByvmID(guest.vmMoref.ToString))
+                    ' A VM whose lookup gives Nothing adds no snapshots, and the loop goes on.
+                    Dim vmSnapshots As List(Of vmSnapshotInfo) = getCurrentSnapshotsByvmID(guest.vmMoref.ToString)
+                    If Not IsNothing(vmSnapshots) Then
+                        mySnapshots.AddRange(vmSnapshots)
+                    End If
                 End If
             Next
             Return mySnapshots

@@ -36,6 +36,7 @@ Partial Public Class VMwareAgent
             End If
 
         Catch ex As Exception
+            RaiseEvent ErrorMessage(ex.Message.ToString)
         Finally
             vm = Nothing
         End Try
@@ -104,7 +105,9 @@ Partial Public Class VMwareAgent
             Rvalue = vmclusters
         Catch ex As Exception
         Finally
-            vmMoRefs.Clear()
+            If Not IsNothing(vmMoRefs) Then
+                vmMoRefs.Clear()
+            End If
             vmMoRefs = Nothing
         End Try
         Return Rvalue
@@ -116,7 +119,7 @@ Partial Public Class VMwareAgent
         Dim vmDatacenters As New List(Of vmDatacenter)
         Dim namevaluecollection As New NameValueCollection
         Try
-            namevaluecollection.Add("name", Name)
+            namevaluecollection.Add("name", "^" & Regex.Escape(Name) & "$")
             vmMoRefs = vmClient.FindEntityViews(GetType(Datacenter), Nothing, namevaluecollection, Nothing)
             If Not IsNothing(vmMoRefs) Then
                 Dim vmdatacenter As Datacenter
@@ -136,7 +139,9 @@ Partial Public Class VMwareAgent
         Catch ex As Exception
             Result = Nothing
         Finally
-            vmMoRefs.Clear()
+            If Not IsNothing(vmMoRefs) Then
+                vmMoRefs.Clear()
+            End If
             vmMoRefs = Nothing
         End Try
         Return Result
@@ -156,7 +161,9 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
         Finally
-            vmMoRefs.Clear()
+            If Not IsNothing(vmMoRefs) Then
+                vmMoRefs.Clear()
+            End If
             vmMoRefs = Nothing
         End Try
     End Function

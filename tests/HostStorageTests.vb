@@ -20,6 +20,7 @@ Public Class HostStorageTests
             Assert.Equal(StandIn.Esx02, s.Agent.getVMHostByMoRef("host-22").vmUUID)
             Assert.Null(s.Agent.getVMHostByUUID(Unknown))
             Assert.Null(s.Agent.getVMHostByMoRef("host-99"))
+            Assert.Null(s.Agent.getVMHostByMoRef("host-2"))
         End Using
     End Sub
 
@@ -59,11 +60,13 @@ Public Class HostStorageTests
             Assert.True(available.Status)
             Assert.Equal("OK", available.StatusText)
             Assert.Equal(1L, available.Value)
+            Assert.Equal(0, available.DataLoss)
             Dim expected = (DateTime.Now - New DateTime(2026, 11, 30, 6, 0, 0, DateTimeKind.Utc).ToLocalTime()).TotalSeconds
             Assert.InRange(s.Agent.getHostSysUptimeByHostUUID(StandIn.Esx01), expected - 5, expected + 5)
             Dim disconnected = s.Agent.getHostAvailabilityStatusByHostUUID(StandIn.Esx02)
             Assert.False(disconnected.Status)
             Assert.Equal("Host Disconnected", disconnected.StatusText)
+            Assert.Equal(100, disconnected.DataLoss)
             s.Host(StandIn.Esx02).Runtime.PowerState = HostSystemPowerState.standBy
             Assert.Equal("Host not Powered On", s.Agent.getHostAvailabilityStatusByHostUUID(StandIn.Esx02).StatusText)
             Assert.Equal(0L, s.Agent.getHostSysUptimeByHostUUID(StandIn.Esx02))
@@ -112,6 +115,7 @@ Public Class HostStorageTests
             Assert.Equal(0, usage.Loss)
             Assert.Equal(214748364800L, usage.usedstorage)
             Assert.Null(s.Agent.getDatastoreData("datastore-39"))
+            Assert.Null(s.Agent.getDatastoreData("datastore-3"))
             Dim files = s.Agent.getDatastoreFiles("datastore1", "[datastore1] web01", "")
             Assert.True(files.Status)
             Assert.Equal({"web01.vmdk", "web01_1.vmdk", "web01-000001.vmdk", "web01-Snapshot1.vmsn", "web01-Snapshot2.vmsn"}, files.DataString)
@@ -129,6 +133,7 @@ Public Class HostStorageTests
             Assert.Equal("Datacenter-datacenter-2 DC-Berlin Folder-group-h4 Folder-group-v3", String.Join(" ", datacenter.vmMoref, datacenter.Name, datacenter.HostFolder, datacenter.VMFolder))
             Assert.Equal("Datacenter-datacenter-2", s.Agent.getDatacenterByName("DC-Berlin").vmMoref)
             Assert.Null(s.Agent.getDatacenterByName("DC-Paris"))
+            Assert.Null(s.Agent.getDatacenterByName("DC"))
             Dim cluster = Assert.Single(s.Agent.getAllClusterComputeRessources())
             Assert.Equal("ClusterComputeResource-domain-c7 Cluster01", cluster.vmMoRef & " " & cluster.Name)
             Assert.Equal(118784L * 1024 * 1024, cluster.EffectiveMemory)

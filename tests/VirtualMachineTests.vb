@@ -14,6 +14,10 @@ Public Class VirtualMachineTests
             Assert.Null(s.Agent.getVMByMoRef("vm-999"))
             Assert.Null(s.Agent.getVMByHostname("db01"))
             Assert.Null(s.Agent.getNetworkByNetworkMoref("network-99"))
+            ' A reference or name that only begins another one finds nothing.
+            Assert.Null(s.Agent.getVMByMoRef("vm-10"))
+            Assert.Null(s.Agent.getVMByHostname("web"))
+            Assert.Null(s.Agent.getNetworkByNetworkMoref("network-1"))
         End Using
     End Sub
 

@@ -163,6 +163,10 @@ Public Class EventHistoryCollector
         Client.Session().Collectors(MoRef.Value) = maxCount
     End Sub
 
+    Public Sub DestroyCollector()
+        Client.Session().Collectors.Remove(MoRef.Value)
+    End Sub
+
     ''' <summary>The newest events, at most the page size, read from the server on each access.</summary>
     Public ReadOnly Property LatestPage As [Event]()
         Get
