@@ -140,8 +140,8 @@ Partial Public Class VMwareAgent
                         processList.Add(tmpProc)
                     Next
                 End If
-                ' Every path returns a list, never Nothing. Failures give an empty list, and the
-                ' status set on answer is not passed back.
+                ' Every path returns a list, never Nothing. Failures give an empty list; the text of
+                ' an error goes out through ErrorMessage.
                 Return processList
             Else
                 answer.Status = False
@@ -151,6 +151,7 @@ Partial Public Class VMwareAgent
         Catch ex As Exception
             answer.Status = False
             answer.StatusText = ex.Message.ToString
+            RaiseEvent ErrorMessage(answer.StatusText)
             Return processList
         Finally
             If Not IsNothing(gom) Then
@@ -277,6 +278,7 @@ Partial Public Class VMwareAgent
                 End If
             End If
         Catch ex As Exception
+            RaiseEvent ErrorMessage(ex.Message.ToString)
 
         Finally
             If Not IsNothing(vmItem) Then

@@ -170,11 +170,9 @@ Partial Public Class VMwareAgent
                     guestAttributes.ModificationTime = fi.LastWriteTimeUtc
                     ' The guest path is PathInGuest, a backslash and the local file name, e.g.
                     ' "C:\Temp" and "D:\out\a.log" give "C:\Temp\a.log". The last argument allows
-                    ' an existing guest file to be overwritten. Reading fi.Length throws if the
-                    ' local file is missing, which ends the whole batch through the Catch after
-                    ' earlier files were already sent, so the Exists check in UploadFileToVM is
-                    ' never reached for that file.
-                    Dim transferUrl As String = fileMan.InitiateFileTransferToGuest(vm.MoRef, npa, PathInGuest & "\" & Path.GetFileName(File), guestAttributes, fi.Length, True)
+                    ' an existing guest file to be overwritten. A missing local file is announced
+                    ' with size 0, and the Exists check in UploadFileToVM then reports it.
+                    Dim transferUrl As String = fileMan.InitiateFileTransferToGuest(vm.MoRef, npa, PathInGuest & "\" & Path.GetFileName(File), guestAttributes, If(fi.Exists, fi.Length, 0), True)
                     Dim UploadStatus = UploadFileToVM(transferUrl, File)
                     If Not IsNothing(UploadStatus) Then
                         StatusMessage.AppendLine(UploadStatus.StatusText)
@@ -318,10 +316,9 @@ Partial Public Class VMwareAgent
                 ' "C:\b\app.log" both land in DownloadPath\app.log.
                 Using dlStream = File.Open(DownloadPath & "\" & Path.GetFileName(DownloadFile), FileMode.Create, FileAccess.Write, FileShare.Write)
                     st = req.GetResponse
-                    ' Data is copied only when the response reports a positive length. When the
-                    ' length is zero or not reported (-1), the local file stays empty and the
-                    ' result is still success.
-                    If st.ContentLength > 0 Then
+                    ' Data is copied unless the response reports a length of zero. A length that
+                    ' is not reported (-1), as with chunked transfer, is read to the end.
+                    If st.ContentLength <> 0 Then
                         Using reqStream = req.GetResponse.GetResponseStream()
                             Dim buffer_size As Integer = 4096
                             Dim chunk(buffer_size - 1) As Byte

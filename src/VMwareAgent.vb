@@ -262,6 +262,10 @@ Partial Public Class VMwareAgent
                     rnUPner.StatusText = "No Virtual Machine found with InstanceUUID " & InstanceUUID
                     Return rnUPner
                 End If
+            Else
+                rnUPner.Status = False
+                rnUPner.StatusText = "No InstanceUUID Applied, could not contact VM"
+                Return rnUPner
             End If
         Catch ex As Exception
             rnUPner.Status = False
@@ -433,6 +437,7 @@ Partial Public Class VMwareAgent
             Dim eventHistoryCollector As New EventHistoryCollector(vmc, eventManager.CreateCollectorForEvents(eventFilterBySpec))
 
             eventHistoryCollector.UpdateViewData()
+            eventHistoryCollector.DestroyCollector()
 
         Catch ex As Exception
 
@@ -498,7 +503,7 @@ Partial Public Class VMwareAgent
                 If CheckFileExistInGuest(vm, Path, Cred).Status Then
                     gps.ProgramPath = Path
                     gps.Arguments = Arguments
-                    gps.WorkingDirectory = ""
+                    gps.WorkingDirectory = WorkingDirectory
 
 
                     ' The launch does not wait for the guest program to finish. Success is judged
@@ -591,7 +596,10 @@ Partial Public Class VMwareAgent
 
                 ' The process is identified by its ProcessID in the guest, so the ID must come
                 ' from the same guest, for example from getAllRunningProcessesInGuest.
+                ' TerminateProcessInGuest throws when the guest cannot stop the process, so
+                ' reaching the next line means it was stopped.
                 gpm.TerminateProcessInGuest(vm.MoRef, gnpa, ProcessID)
+                terminateResult = New VMActionResult With {.Status = True}
 
                 If IsNothing(terminateResult) Then
                     rnUPner.Status = False
