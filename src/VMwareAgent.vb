@@ -29,7 +29,7 @@ Partial Public Class VMwareAgent
     ''' Kept from the last Login so isConnected can log in again without the caller passing them.
     ''' </summary>
     Dim _vmCredential As DeviceCredential
-    Dim _SesstionID As String
+    Dim _SessionID As String
     Dim _Server As String
 
 #Region " Events "
@@ -53,9 +53,9 @@ Partial Public Class VMwareAgent
                     vmUserSession = LoginVMware(Server, VMCredential.Username, VMCredential.Password)
                     If Not IsNothing(vmUserSession) Then
                         ' This key is what SessionIsActive is checked against in isConnected.
-                        _SesstionID = vmUserSession.Key
+                        _SessionID = vmUserSession.Key
                         ' This needs vmContent, which LoginVMware has just filled from Connect.
-                        ' The session manager is what isConnected later asks whether _SesstionID
+                        ' The session manager is what isConnected later asks whether _SessionID
                         ' is still active.
                         vmSessionMgr = New VMware.Vim.SessionManager(vmClient, vmContent.SessionManager)
                         vmSessionMgr.UpdateViewData()
@@ -162,13 +162,13 @@ Partial Public Class VMwareAgent
                         ' so _vmCredential is not Nothing here. An inactive session key is handled
                         ' by logging in again with the server and credential from the last Login
                         ' call.
-                        If vmSessionMgr.SessionIsActive(_SesstionID, _vmCredential.Username) Then
-                            StatusMessage = "SessionerManager Connected " & _SesstionID
+                        If vmSessionMgr.SessionIsActive(_SessionID, _vmCredential.Username) Then
+                            StatusMessage = "SessionerManager Connected " & _SessionID
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return True
 
                         Else
-                            ' Login replaces vmUserSession, vmSessionMgr and _SesstionID, so the
+                            ' Login replaces vmUserSession, vmSessionMgr and _SessionID, so the
                             ' message below shows the new session key, not the one that was
                             ' checked.
                             If Login(_Server, _vmCredential) = False Then
@@ -177,7 +177,7 @@ Partial Public Class VMwareAgent
                                 Return False
 
                             Else
-                                StatusMessage = "Reconnect Success " & _SesstionID
+                                StatusMessage = "Reconnect Success " & _SessionID
                                 RaiseEvent ErrorMessage(StatusMessage)
                                 Return True
 
@@ -192,14 +192,14 @@ Partial Public Class VMwareAgent
                             Return False
 
                         Else
-                            StatusMessage = "Reconnect Success " & _SesstionID
+                            StatusMessage = "Reconnect Success " & _SessionID
                             RaiseEvent ErrorMessage(StatusMessage)
                             Return True
 
                         End If
 
                     Catch ex As Net.WebException
-                        StatusMessage = ex.Message.ToString & " " & _SesstionID
+                        StatusMessage = ex.Message.ToString & " " & _SessionID
                         RaiseEvent ErrorMessage(StatusMessage)
                         Return False
 
@@ -247,7 +247,7 @@ Partial Public Class VMwareAgent
 
     Public Function StartWindowsServiceInGuestByInstanceUUID(InstanceUUID As String, Cred As DeviceCredential, WinDowsServiceName As String) As VMActionResult
         Dim vm As VirtualMachine
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Try
             ' The lookup happens only for a non-empty InstanceUUID. Any exception from the lookup
             ' or the guest call is turned into a failed VMActionResult with this method's name in
@@ -258,36 +258,36 @@ Partial Public Class VMwareAgent
                 If Not IsNothing(vm) Then
                     Return StartWindowsServiceInGuest(vm, Cred, WinDowsServiceName)
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "No Virtual Machine found with InstanceUUID " & InstanceUUID
-                    Return rnUPner
+                    result.Status = False
+                    result.StatusText = "No Virtual Machine found with InstanceUUID " & InstanceUUID
+                    Return result
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "No InstanceUUID Applied, could not contact VM"
-                Return rnUPner
+                result.Status = False
+                result.StatusText = "No InstanceUUID Applied, could not contact VM"
+                Return result
             End If
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = "Error in StartWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
-            Return rnUPner
+            result.Status = False
+            result.StatusText = "Error in StartWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
+            Return result
         Finally
             vm = Nothing
         End Try
     End Function
 
     Private Function StartWindowsServiceInGuest(vm As VirtualMachine, cred As DeviceCredential, WindowsServiceName As String) As VMActionResult
-        Dim rnUPner As New VMActionResult
-        Dim gfm As GuestProcessManager
-        Dim gpm As GuestOperationsManager
+        Dim result As New VMActionResult
+        Dim gpm As GuestProcessManager
+        Dim gm As GuestOperationsManager
         Dim gnpa As New NamePasswordAuthentication
         Try
             ' A fresh operations manager is built for each call. UpdateViewData loads its
             ' ProcessManager reference, which the next line needs.
-            gpm = New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
+            gm = New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
+            gm.UpdateViewData()
+            gpm = New GuestProcessManager(vm.Client, gm.ProcessManager)
             gpm.UpdateViewData()
-            gfm = New GuestProcessManager(vm.Client, gpm.ProcessManager)
-            gfm.UpdateViewData()
 
             If Not IsNothing(cred) Then
                 If Not String.IsNullOrEmpty(cred.Domain) Then
@@ -306,36 +306,36 @@ Partial Public Class VMwareAgent
                 gps.Arguments = "start " & WindowsServiceName
                 ' Status True only means the launch call returned a value. The exit code of
                 ' net.exe is not read here, so the service may still have failed to start.
-                If IsNothing(gfm.StartProgramInGuest(vm.MoRef, gnpa, gps)) Then
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Failed to run : " & gps.ProgramPath & " " & gps.Arguments
+                If IsNothing(gpm.StartProgramInGuest(vm.MoRef, gnpa, gps)) Then
+                    result.Status = False
+                    result.StatusText = "Failed to run : " & gps.ProgramPath & " " & gps.Arguments
                 Else
-                    rnUPner.Status = True
-                    rnUPner.StatusText = "Sub to run : " & gps.ProgramPath & " " & gps.Arguments
+                    result.Status = True
+                    result.StatusText = "Sub to run : " & gps.ProgramPath & " " & gps.Arguments
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Could Not access Virtual Machine"
+                result.Status = False
+                result.StatusText = "Could Not access Virtual Machine"
             End If
 
-            Return rnUPner
+            Return result
 
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = ex.Message.ToString
+            result.Status = False
+            result.StatusText = ex.Message.ToString
 
-            Return rnUPner
+            Return result
 
         Finally
-            gfm = Nothing
             gpm = Nothing
+            gm = Nothing
             gnpa = Nothing
         End Try
     End Function
 
     Public Function StopWindowsServiceInGuestByInstanceUUID(InstanceUUID As String, Cred As DeviceCredential, WinDowsServiceName As String) As VMActionResult
         Dim vm As VirtualMachine
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Try
             ' Unlike the start variant, an empty InstanceUUID gets its own failed result here.
             If Not String.IsNullOrEmpty(InstanceUUID) Then
@@ -344,34 +344,34 @@ Partial Public Class VMwareAgent
                 If Not IsNothing(vm) Then
                     Return StopWindowsServiceInGuest(vm, Cred, WinDowsServiceName)
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Could not retrieve VM with InstanceUUID : " & InstanceUUID
+                    result.Status = False
+                    result.StatusText = "Could not retrieve VM with InstanceUUID : " & InstanceUUID
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "No InstanceUUID Applied, could not contact VM"
+                result.Status = False
+                result.StatusText = "No InstanceUUID Applied, could not contact VM"
             End If
 
-            Return rnUPner
+            Return result
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = "Error in StopWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
-            Return rnUPner
+            result.Status = False
+            result.StatusText = "Error in StopWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
+            Return result
         Finally
             vm = Nothing
         End Try
     End Function
 
     Private Function StopWindowsServiceInGuest(vm As VirtualMachine, cred As DeviceCredential, WindowsServiceName As String) As VMActionResult
-        Dim rnUPner As New VMActionResult
-        Dim gfm As GuestProcessManager
-        Dim gpm As GuestOperationsManager
+        Dim result As New VMActionResult
+        Dim gpm As GuestProcessManager
+        Dim gm As GuestOperationsManager
         Dim gnpa As New NamePasswordAuthentication
         Try
-            gpm = New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
+            gm = New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
+            gm.UpdateViewData()
+            gpm = New GuestProcessManager(vm.Client, gm.ProcessManager)
             gpm.UpdateViewData()
-            gfm = New GuestProcessManager(vm.Client, gpm.ProcessManager)
-            gfm.UpdateViewData()
 
             If Not IsNothing(cred) Then
                 If Not String.IsNullOrEmpty(cred.Domain) Then
@@ -388,30 +388,30 @@ Partial Public Class VMwareAgent
                 ' As with start, Status True means net.exe was launched, not that the service has
                 ' stopped.
                 gps.Arguments = "stop " & WindowsServiceName
-                If IsNothing(gfm.StartProgramInGuest(vm.MoRef, gnpa, gps)) Then
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Failed to run : " & gps.ProgramPath & " " & gps.Arguments
+                If IsNothing(gpm.StartProgramInGuest(vm.MoRef, gnpa, gps)) Then
+                    result.Status = False
+                    result.StatusText = "Failed to run : " & gps.ProgramPath & " " & gps.Arguments
                 Else
-                    rnUPner.Status = True
-                    rnUPner.StatusText = "Sub to run : " & gps.ProgramPath & " " & gps.Arguments
+                    result.Status = True
+                    result.StatusText = "Sub to run : " & gps.ProgramPath & " " & gps.Arguments
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Could Not access Virtual Machine"
+                result.Status = False
+                result.StatusText = "Could Not access Virtual Machine"
             End If
 
 
-            Return rnUPner
+            Return result
 
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = ex.Message.ToString
+            result.Status = False
+            result.StatusText = ex.Message.ToString
 
-            Return rnUPner
+            Return result
 
         Finally
-            gfm = Nothing
             gpm = Nothing
+            gm = Nothing
             gnpa = Nothing
         End Try
     End Function
@@ -446,7 +446,7 @@ Partial Public Class VMwareAgent
 
     Public Function RunProcessInGuestByInstanceUUID(InstanceUUID As String, Credential As DeviceCredential, Path As String, Arguments As String, WorkingDirectory As String) As VMActionResult
         Dim vm As VirtualMachine
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Try
             ' The WorkingDirectory argument is passed through to RunProcessInGuest together with
             ' the path and arguments.
@@ -456,26 +456,26 @@ Partial Public Class VMwareAgent
                 If Not IsNothing(vm) Then
                     Return RunProcessInGuest(vm, Path, Arguments, WorkingDirectory, Credential)
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
-                    Return rnUPner
+                    result.Status = False
+                    result.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
+                    Return result
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Missing InstanceUUID"
-                Return rnUPner
+                result.Status = False
+                result.StatusText = "Missing InstanceUUID"
+                Return result
             End If
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = "Error in RunProcessInGuestByInstanceUUID " & ex.Message.ToString
-            Return rnUPner
+            result.Status = False
+            result.StatusText = "Error in RunProcessInGuestByInstanceUUID " & ex.Message.ToString
+            Return result
         Finally
             vm = Nothing
         End Try
     End Function
 
     Private Function RunProcessInGuest(vm As VirtualMachine, Path As String, Arguments As String, WorkingDirectory As String, Cred As DeviceCredential) As VMActionResult
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Dim gpm As GuestProcessManager
         Dim gm As GuestOperationsManager
         Dim gnpa As New NamePasswordAuthentication
@@ -509,30 +509,30 @@ Partial Public Class VMwareAgent
                     ' The launch does not wait for the guest program to finish. Success is judged
                     ' only by whether a value came back.
                     If IsNothing(gpm.StartProgramInGuest(vm.MoRef, gnpa, gps)) Then
-                        rnUPner.Status = False
-                        rnUPner.StatusText = "Failed to run : " & Path & " " & Arguments
+                        result.Status = False
+                        result.StatusText = "Failed to run : " & Path & " " & Arguments
                     Else
-                        rnUPner.Status = True
-                        rnUPner.StatusText = "Sub to run : " & Path & " " & Arguments
+                        result.Status = True
+                        result.StatusText = "Sub to run : " & Path & " " & Arguments
                     End If
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "File not found"
+                    result.Status = False
+                    result.StatusText = "File not found"
 
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Could Not access Virtual Machine"
+                result.Status = False
+                result.StatusText = "Could Not access Virtual Machine"
 
             End If
 
-            Return rnUPner
+            Return result
 
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = ex.Message.ToString
+            result.Status = False
+            result.StatusText = ex.Message.ToString
 
-            Return rnUPner
+            Return result
 
         Finally
             gpm = Nothing
@@ -544,7 +544,7 @@ Partial Public Class VMwareAgent
 
     Public Function StopRunningProcessInGuestByInstanceUUID(InstanceUUID As String, Credential As DeviceCredential, Path As String, Arguments As String, WorkingDirectory As String) As VMActionResult
         Dim vm As VirtualMachine
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Try
             If Not String.IsNullOrEmpty(InstanceUUID) Then
                 vm = getVMByInstanceUUID(InstanceUUID)
@@ -552,26 +552,26 @@ Partial Public Class VMwareAgent
                 If Not IsNothing(vm) Then
                     Return RunProcessInGuest(vm, Path, Arguments, WorkingDirectory, Credential)
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
-                    Return rnUPner
+                    result.Status = False
+                    result.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
+                    Return result
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Missing InstanceUUID"
-                Return rnUPner
+                result.Status = False
+                result.StatusText = "Missing InstanceUUID"
+                Return result
             End If
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = "Error in StopRunningProcessInGuestByInstanceUUID " & ex.Message.ToString
-            Return rnUPner
+            result.Status = False
+            result.StatusText = "Error in StopRunningProcessInGuestByInstanceUUID " & ex.Message.ToString
+            Return result
         Finally
             vm = Nothing
         End Try
     End Function
 
     Private Function StopRunningProcessInGuest(vm As VirtualMachine, ProcessID As Int64, Cred As DeviceCredential) As VMActionResult
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
         Dim terminateResult As VMActionResult
         Dim gm As GuestOperationsManager
         Dim gnpa As New NamePasswordAuthentication
@@ -602,25 +602,25 @@ Partial Public Class VMwareAgent
                 terminateResult = New VMActionResult With {.Status = True}
 
                 If IsNothing(terminateResult) Then
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Failed to stop processID : " & ProcessID
+                    result.Status = False
+                    result.StatusText = "Failed to stop processID : " & ProcessID
                 Else
-                    rnUPner.Status = True
-                    rnUPner.StatusText = "Stopped ProcessID : " & ProcessID
+                    result.Status = True
+                    result.StatusText = "Stopped ProcessID : " & ProcessID
                 End If
 
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Could Not access Virtual Machine"
+                result.Status = False
+                result.StatusText = "Could Not access Virtual Machine"
             End If
 
-            Return rnUPner
+            Return result
 
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = ex.Message.ToString
+            result.Status = False
+            result.StatusText = ex.Message.ToString
 
-            Return rnUPner
+            Return result
 
         Finally
             gm = Nothing
@@ -630,7 +630,7 @@ Partial Public Class VMwareAgent
 
     Public Function CheckIfExistRunningProcessIDInGuestByInstanceUUID(InstanceUUID As String, Credential As DeviceCredential, ProcessID As Int64) As VMActionResult
         Dim vm As VirtualMachine
-        Dim rnUPner As New VMActionResult
+        Dim result As New VMActionResult
 
 
         Try
@@ -643,32 +643,32 @@ Partial Public Class VMwareAgent
                     Dim vmprocess = (From v In getAllRunningProcessesInGuest(vm, Credential) Where v.ProcessID = ProcessID).FirstOrDefault
                     If Not IsNothing(vmprocess) Then
                         If vmprocess.ProcessID = ProcessID Then
-                            rnUPner.Status = True
-                            rnUPner.StatusText = "ProcessID Exist : " & ProcessID
+                            result.Status = True
+                            result.StatusText = "ProcessID Exist : " & ProcessID
                         Else
-                            rnUPner.Status = False
-                            rnUPner.StatusText = "Could Not Find ProcessID : " & ProcessID
+                            result.Status = False
+                            result.StatusText = "Could Not Find ProcessID : " & ProcessID
                         End If
                     Else
-                        rnUPner.Status = False
-                        rnUPner.StatusText = "Could Not Find ProcessID : " & ProcessID
+                        result.Status = False
+                        result.StatusText = "Could Not Find ProcessID : " & ProcessID
                     End If
-                    Return rnUPner
+                    Return result
 
                 Else
-                    rnUPner.Status = False
-                    rnUPner.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
-                    Return rnUPner
+                    result.Status = False
+                    result.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
+                    Return result
                 End If
             Else
-                rnUPner.Status = False
-                rnUPner.StatusText = "Missing InstanceUUID"
-                Return rnUPner
+                result.Status = False
+                result.StatusText = "Missing InstanceUUID"
+                Return result
             End If
         Catch ex As Exception
-            rnUPner.Status = False
-            rnUPner.StatusText = "Error in CheckIfExistRunningProcessIDInGuestByInstanceUUID " & ex.Message.ToString
-            Return rnUPner
+            result.Status = False
+            result.StatusText = "Error in CheckIfExistRunningProcessIDInGuestByInstanceUUID " & ex.Message.ToString
+            Return result
         Finally
             vm = Nothing
         End Try
