@@ -418,13 +418,13 @@ Partial Public Class VMwareAgent
                 Dim listOfFiles As GuestListFileInfo = guestFileManager.ListFilesInGuest(vm.MoRef, cont, System.IO.Path.GetDirectoryName(filePath), Nothing, Int32.MaxValue, Nothing)
                 If Not IsNothing(listOfFiles) Then
                     If Not IsNothing(listOfFiles.Files) Then
-                        ' search exact lowtar directory
-                        Dim lowtarDirectoryListItems As List(Of GuestFileInfo) =
+                        ' search the exact last directory
+                        Dim matchingDirectoryListItems As List(Of GuestFileInfo) =
                         listOfFiles.Files.Where(Function(x) x.Path = shortDirectoryString).ToList
                         ' Exactly one entry with that name means present. Entry names in a folder
                         ' listing are relative, which is why the short name is compared and not
                         ' the full path.
-                        If lowtarDirectoryListItems.Count = 1 Then
+                        If matchingDirectoryListItems.Count = 1 Then
                             answer.Status = True
                             answer.StatusText = "directory Exist : " & filePath
                         Else

@@ -109,14 +109,14 @@ Partial Public Class VMwareAgent
                 If Not IsNothing(HostSystem.Runtime.HealthSystemRuntime) Then
                     ' A null SystemHealthInfo or NumericSensorInfo throws here and ends up as an
                     ' empty list.
-                    For Each myHostNummbericSensor As HostNumericSensorInfo In HostSystem.Runtime.HealthSystemRuntime.SystemHealthInfo.NumericSensorInfo
+                    For Each myHostNumericSensor As HostNumericSensorInfo In HostSystem.Runtime.HealthSystemRuntime.SystemHealthInfo.NumericSensorInfo
                         Dim myHealthSensor As vmHostHardwareHealthSensor
                         myHealthSensor = New vmHostHardwareHealthSensor
-                        myHealthSensor.Name = myHostNummbericSensor.Name
-                        myHealthSensor.Category = myHostNummbericSensor.SensorType
-                        myHealthSensor.State = myHostNummbericSensor.HealthState.Label
-                        myHealthSensor.BaseUnit = myHostNummbericSensor.BaseUnits
-                        myHealthSensor.CurrentReading = myHostNummbericSensor.CurrentReading
+                        myHealthSensor.Name = myHostNumericSensor.Name
+                        myHealthSensor.Category = myHostNumericSensor.SensorType
+                        myHealthSensor.State = myHostNumericSensor.HealthState.Label
+                        myHealthSensor.BaseUnit = myHostNumericSensor.BaseUnits
+                        myHealthSensor.CurrentReading = myHostNumericSensor.CurrentReading
                         mySensors.Add(myHealthSensor)
                     Next
                 End If
@@ -353,13 +353,13 @@ Partial Public Class VMwareAgent
             mySnapshots = getCurrentSnapshotByVMUUID(VMUUID)
             If Not IsNothing(mySnapshots) Then
                 For Each Snapshot As vmSnapshotInfo In mySnapshots
-                    Dim madeIT As VMActionResult = checkSnapshotMoref(Snapshot, vmSnapshotMoref)
+                    Dim rootResult As VMActionResult = checkSnapshotMoref(Snapshot, vmSnapshotMoref)
 
-                    If Not IsNothing(madeIT) Then
+                    If Not IsNothing(rootResult) Then
                         ' Only a "TRUE" result ends the search. Anything else moves on to the next
                         ' root entry.
-                        If madeIT.Status And madeIT.StatusText = "TRUE" Then
-                            Return madeIT
+                        If rootResult.Status And rootResult.StatusText = "TRUE" Then
+                            Return rootResult
                         End If
 
                     End If

@@ -358,7 +358,7 @@ Partial Public Class VMwareAgent
             Dim FoundHost As HostSystem
             FoundHost = getHostByUUID(HostUUID)
             If Not IsNothing(FoundHost) Then
-                Return HostSytemToVMHost(FoundHost)
+                Return HostSystemToVMHost(FoundHost)
             Else
                 Return Nothing
             End If
@@ -373,7 +373,7 @@ Partial Public Class VMwareAgent
             Dim FoundHost As HostSystem
             FoundHost = getHostByMoRef(HostMoRef)
             If Not IsNothing(FoundHost) Then
-                Return HostSytemToVMHost(FoundHost)
+                Return HostSystemToVMHost(FoundHost)
             Else
                 Return Nothing
             End If
@@ -438,7 +438,7 @@ Partial Public Class VMwareAgent
             Hosts = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)
             If Not IsNothing(Hosts) Then
                 For Each h As HostSystem In Hosts
-                    Dim tmpHost As vmHost = HostSytemToVMHost(h)
+                    Dim tmpHost As vmHost = HostSystemToVMHost(h)
                     If Not IsNothing(tmpHost) Then
                         fHosts.Add(tmpHost)
                     End If
@@ -461,7 +461,7 @@ Partial Public Class VMwareAgent
     ''' Any exception, for example a host with no virtual NIC, makes the whole conversion return
     ''' Nothing, and getAllHosts then leaves that host out.
     ''' </summary>
-    Private Function HostSytemToVMHost(Host As HostSystem) As vmHost
+    Private Function HostSystemToVMHost(Host As HostSystem) As vmHost
         Try
             If Not IsNothing(Host) Then
                 Dim vmh As New vmHost

@@ -84,20 +84,20 @@ Partial Public Class VMwareAgent
         Try
             vmMoRefs = vmClient.FindEntityViews(GetType(ClusterComputeResource), Nothing, Nothing, Nothing)
             If Not IsNothing(vmMoRefs) Then
-                Dim vmhost As ClusterComputeResource
+                Dim clusterResource As ClusterComputeResource
                 ' Each EntityViewBase is cast to ClusterComputeResource, which holds because only
                 ' that type was requested.
-                For Each vmhost In vmMoRefs
+                For Each clusterResource In vmMoRefs
                     Dim vmcluster As New vmCluster
-                    vmcluster.vmMoRef = vmhost.MoRef.ToString()
-                    vmcluster.Name = vmhost.Name
-                    vmcluster.TotalCPU = vmhost.Summary.TotalCpu
-                    vmcluster.TotalMemory = vmhost.Summary.TotalMemory
-                    vmcluster.EffectiveCPU = vmhost.Summary.EffectiveCpu                              'MhZ
+                    vmcluster.vmMoRef = clusterResource.MoRef.ToString()
+                    vmcluster.Name = clusterResource.Name
+                    vmcluster.TotalCPU = clusterResource.Summary.TotalCpu
+                    vmcluster.TotalMemory = clusterResource.Summary.TotalMemory
+                    vmcluster.EffectiveCPU = clusterResource.Summary.EffectiveCpu                              'MhZ
                     ' Summary.EffectiveMemory is given in megabytes and converted to bytes here,
                     ' so 2048 MB becomes 2048 * 1024 * 1024 = 2,147,483,648 bytes.
-                    vmcluster.EffectiveMemory = vmhost.Summary.EffectiveMemory * 1024 * 1024          'MB (in Byte)
-                    vmcluster.EffectiveHosts = vmhost.Summary.NumEffectiveHosts
+                    vmcluster.EffectiveMemory = clusterResource.Summary.EffectiveMemory * 1024 * 1024          'MB (in Byte)
+                    vmcluster.EffectiveHosts = clusterResource.Summary.NumEffectiveHosts
                     vmclusters.Add(vmcluster)
                 Next
             End If

@@ -354,7 +354,7 @@ Partial Public Class VMwareAgent
     ''' name mismatch or an untrusted chain makes the transfer throw. If the Catch is entered, the
     ''' function falls through and returns False.
     ''' </summary>
-    Private Function CheckRemoteserverCertificate(ByVal ender As Object, ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal policyErrors As System.Net.Security.SslPolicyErrors) As Boolean
+    Private Function CheckRemoteserverCertificate(ByVal sender As Object, ByVal certificate As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal policyErrors As System.Net.Security.SslPolicyErrors) As Boolean
         Try
             Return policyErrors = System.Net.Security.SslPolicyErrors.None
         Catch ex As Exception

@@ -480,23 +480,23 @@ Partial Public Class VMwareAgent
             If Not IsNothing(Myhost) Then
 
                 Dim TotalMem = Myhost.Hardware.MemorySize
-                Dim UsedMemInMB As Long
+                Dim UsedMem As Long
                 Dim freeMem As Long
                 ' OverallMemoryUsage is in MB. It is multiplied by 1024 here and by 1024 again
                 ' below to get bytes, the same unit as Hardware.MemorySize.
-                UsedMemInMB = Myhost.Summary.QuickStats.OverallMemoryUsage * 1024
-                If TotalMem > 0 And UsedMemInMB > 0 Then
+                UsedMem = Myhost.Summary.QuickStats.OverallMemoryUsage * 1024
+                If TotalMem > 0 And UsedMem > 0 Then
                     ' Example: a usage of 2048 gives 2048*1024*1024 = 2147483648 bytes. Against a
                     ' MemorySize of 8589934592, that is 25% used, 75% free, and 6442450944 free
                     ' bytes.
-                    UsedMemInMB = UsedMemInMB * 1024
-                    freeMem = TotalMem - UsedMemInMB
+                    UsedMem = UsedMem * 1024
+                    freeMem = TotalMem - UsedMem
                     MemResult.freememory = freeMem
                     MemResult.totalmemory = TotalMem
-                    MemResult.usedmemory = UsedMemInMB
+                    MemResult.usedmemory = UsedMem
                     ' Math.Round uses banker's rounding by default, so 12.5 becomes 12. The two
                     ' percentages can therefore sum to 99 or 101.
-                    Dim usedMemoryPercent As Integer = Math.Round((UsedMemInMB / TotalMem) * 100)
+                    Dim usedMemoryPercent As Integer = Math.Round((UsedMem / TotalMem) * 100)
                     Dim freeMemoryPercent As Integer = Math.Round((freeMem / TotalMem) * 100)
                     MemResult.usedmemoryPercent = usedMemoryPercent
                     MemResult.freememoryPercent = freeMemoryPercent
@@ -615,24 +615,24 @@ Partial Public Class VMwareAgent
                             If TypeOf vmdevice Is VirtualEthernetCard Then
 
                                 Dim VirtualEthernetcard = CType(vmdevice, VirtualEthernetCard)
-                                Dim myguestIONIC = New vmGuestNic
-                                myguestIONIC.ID = VirtualEthernetcard.Key
-                                myguestIONIC.Connected = VirtualEthernetcard.Connectable.Connected
-                                myguestIONIC.MacAddress = VirtualEthernetcard.MacAddress
-                                myguestIONIC.Name = VirtualEthernetcard.DeviceInfo.Label
+                                Dim myGuestNic = New vmGuestNic
+                                myGuestNic.ID = VirtualEthernetcard.Key
+                                myGuestNic.Connected = VirtualEthernetcard.Connectable.Connected
+                                myGuestNic.MacAddress = VirtualEthernetcard.MacAddress
+                                myGuestNic.Name = VirtualEthernetcard.DeviceInfo.Label
 
                                 ' NetworkName holds the port group key for a distributed switch,
                                 ' or the network reference value for a standard network. Other
                                 ' backing types leave NetworkName and SwitchPort unset.
                                 If TypeOf VirtualEthernetcard.Backing Is VirtualEthernetCardDistributedVirtualPortBackingInfo Then
                                     Dim DVSBackinginfo = CType(VirtualEthernetcard.Backing, VirtualEthernetCardDistributedVirtualPortBackingInfo)
-                                    myguestIONIC.NetworkName = DVSBackinginfo.Port.PortgroupKey
-                                    myguestIONIC.SwitchPort = DVSBackinginfo.Port.PortKey
+                                    myGuestNic.NetworkName = DVSBackinginfo.Port.PortgroupKey
+                                    myGuestNic.SwitchPort = DVSBackinginfo.Port.PortKey
                                 ElseIf TypeOf VirtualEthernetcard.Backing Is VirtualEthernetCardNetworkBackingInfo Then
                                     Dim NetworkBackinginfo = CType(VirtualEthernetcard.Backing, VirtualEthernetCardNetworkBackingInfo)
-                                    myguestIONIC.NetworkName = NetworkBackinginfo.Network.Value.ToString()
+                                    myGuestNic.NetworkName = NetworkBackinginfo.Network.Value.ToString()
                                 End If
-                                MyNICS.Add(myguestIONIC)
+                                MyNICS.Add(myGuestNic)
                             End If
                         Next
                     End If
