@@ -58,7 +58,7 @@ Partial Public Class VMwareAgent
             Return checkResult
         Catch ex As Exception
             checkResult.Status = False
-            checkResult.StatusText = "Error in checkIfExistRunningProcessInguestByInstanceUUID " & ex.Message.ToString
+            checkResult.StatusText = "Error in checkIfExistRunningProcessInguestByInstanceUUID " & ex.Message
             Return checkResult
         Finally
             ' The return value is already taken when Finally runs, so clearing these locals does
@@ -150,7 +150,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             RaiseEvent ErrorMessage(answer.StatusText)
             Return processList
         Finally
@@ -189,7 +189,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in CheckFileExistInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in CheckFileExistInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             If Not IsNothing(vmItem) Then
@@ -252,7 +252,7 @@ Partial Public Class VMwareAgent
             Return answer
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             Return answer
         Finally
             If Not IsNothing(gom) Then
@@ -278,7 +278,7 @@ Partial Public Class VMwareAgent
                 End If
             End If
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
 
         Finally
             If Not IsNothing(vmItem) Then
@@ -366,7 +366,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in CheckDirectoryExistInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in CheckDirectoryExistInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             If Not IsNothing(vmItem) Then
@@ -446,7 +446,7 @@ Partial Public Class VMwareAgent
             Return answer
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             Return answer
         Finally
             If Not IsNothing(gom) Then
@@ -478,7 +478,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in CreateDirectoryInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in CreateDirectoryInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             If Not IsNothing(vmItem) Then
@@ -533,7 +533,7 @@ Partial Public Class VMwareAgent
             Return answer
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             Return answer
         Finally
             If Not IsNothing(gom) Then
@@ -565,7 +565,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in DeleteDirectoryInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in DeleteDirectoryInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             If Not IsNothing(vmItem) Then
@@ -620,7 +620,7 @@ Partial Public Class VMwareAgent
             Return answer
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             Return answer
         Finally
             If Not IsNothing(gom) Then
@@ -730,7 +730,7 @@ Partial Public Class VMwareAgent
             Return fileList
         Catch ex As Exception
             answer.Status = False
-            answer.StatusText = ex.Message.ToString
+            answer.StatusText = ex.Message
             Return fileList
         Finally
             If Not IsNothing(gom) Then

@@ -88,7 +88,7 @@ Partial Public Class VMwareAgent
             Return myVMActionResult
         Catch ex As Exception
             myVMActionResult.Status = False
-            myVMActionResult.StatusText = "Error in getHostStatusSensorStatus " & ex.Message.ToString
+            myVMActionResult.StatusText = "Error in getHostStatusSensorStatus " & ex.Message
             Return myVMActionResult
         Finally
             sensorList = Nothing
@@ -152,7 +152,7 @@ Partial Public Class VMwareAgent
 
                     For Each Pnic As PhysicalNic In VMHostSystem.Config.Network.Pnic
 
-                        netSys.QueryNetworkHint({Pnic.Device.ToString}.ToArray)
+                        netSys.QueryNetworkHint({Pnic.Device.ToString})
 
                         Dim myPnic As SNMP_IfIndexOperationalStatus = New SNMP_IfIndexOperationalStatus
 
@@ -587,7 +587,7 @@ Partial Public Class VMwareAgent
             Return myDatastoreFiles
         Catch ex As Exception
             myDatastoreFiles.Status = False
-            myDatastoreFiles.StatusText = ex.Message.ToString
+            myDatastoreFiles.StatusText = ex.Message
             Return myDatastoreFiles
         End Try
 
@@ -632,7 +632,7 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in CreateSnapshotByvmUUID " & ex.Message.ToString
+            result.StatusText = "Error in CreateSnapshotByvmUUID " & ex.Message
             Return result
         Finally
             Guest = Nothing

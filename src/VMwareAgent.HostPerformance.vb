@@ -130,7 +130,7 @@ Partial Public Class VMwareAgent
             Dim values = CType(CType(perfEntityMetrics(0), PerfEntityMetric).Value(0), PerfMetricIntSeries)
             Return values
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
         End Try
     End Function
 #End Region
@@ -221,7 +221,7 @@ Partial Public Class VMwareAgent
             Next
 
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
 
         End Try
     End Function
@@ -577,7 +577,7 @@ Partial Public Class VMwareAgent
             Return RetValue
         Catch ex As Exception
             RetValue.Status = False
-            RetValue.StatusText = "Error in getHostAvailabilityStatusByHostUUID " & ex.Message.ToString
+            RetValue.StatusText = "Error in getHostAvailabilityStatusByHostUUID " & ex.Message
             RetValue.Value = 0
             RetValue.ResponseTime = 0
             RetValue.DataLoss = 100

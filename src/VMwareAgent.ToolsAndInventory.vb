@@ -36,7 +36,7 @@ Partial Public Class VMwareAgent
             End If
 
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
         Finally
             vm = Nothing
         End Try

@@ -32,7 +32,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = "Error in DeleteFileInGuestByInstanceUUID " & ex.Message.ToString
+            agentResult.StatusText = "Error in DeleteFileInGuestByInstanceUUID " & ex.Message
             Return agentResult
         Finally
             tmpVM = Nothing
@@ -80,7 +80,7 @@ Partial Public Class VMwareAgent
             Return agentResult
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = ex.Message.ToString
+            agentResult.StatusText = ex.Message
             Return agentResult
         Finally
             guestOpMan = Nothing
@@ -108,7 +108,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = "Error in UploadFilesToGuestByInstanceUUID " & ex.Message.ToString
+            agentResult.StatusText = "Error in UploadFilesToGuestByInstanceUUID " & ex.Message
             Return agentResult
         Finally
             tmpVM = Nothing
@@ -135,7 +135,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = "Error in DownloadFilesFromGuestByInstanceUUID " & ex.Message.ToString
+            agentResult.StatusText = "Error in DownloadFilesFromGuestByInstanceUUID " & ex.Message
             Return agentResult
         Finally
             tmpVM = Nothing
@@ -191,7 +191,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = ex.Message.ToString
+            agentResult.StatusText = ex.Message
             Return agentResult
         Finally
             guestOpMan = Nothing
@@ -241,7 +241,7 @@ Partial Public Class VMwareAgent
             Return agentResult
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = "Failed to Upload File " & ex.Message.ToString
+            agentResult.StatusText = "Failed to Upload File " & ex.Message
             Return agentResult
         End Try
 
@@ -287,7 +287,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = ex.Message.ToString
+            agentResult.StatusText = ex.Message
             Return agentResult
         Finally
             guestOpMan = Nothing
@@ -341,7 +341,7 @@ Partial Public Class VMwareAgent
             Return agentResult
         Catch ex As Exception
             agentResult.Status = False
-            agentResult.StatusText = "Failed to Download File " & ex.Message.ToString
+            agentResult.StatusText = "Failed to Download File " & ex.Message
             Return agentResult
         Finally
             req = Nothing

@@ -214,7 +214,7 @@ Partial Public Class VMwareAgent
             Return Result
         Catch ex As Exception
             Result.Status = False
-            Result.StatusText = ex.Message.ToString
+            Result.StatusText = ex.Message
             Return Result
 
         Finally
@@ -290,7 +290,7 @@ Partial Public Class VMwareAgent
             newGuest.PowerState = vm.Runtime.PowerState.ToString()
             newGuest.GuestToolState = vm.Guest.ToolsStatus.Value
             If Not String.IsNullOrEmpty(vm.Guest.ToolsVersion) Then
-                newGuest.GuestToolsVersion = vm.Guest.ToolsVersion.ToString
+                newGuest.GuestToolsVersion = vm.Guest.ToolsVersion
             Else
                 newGuest.GuestToolsVersion = ""
             End If
@@ -308,12 +308,12 @@ Partial Public Class VMwareAgent
             ' GuestFamily is left unset when empty, while the other OS strings are set to "".
             If Not String.IsNullOrEmpty(vm.Guest.GuestFamily) Then newGuest.GuestFamily = vm.Guest.GuestFamily
             If Not String.IsNullOrEmpty(vm.Guest.GuestFullName) Then
-                newGuest.RunningGuestOS = vm.Guest.GuestFullName.ToString
+                newGuest.RunningGuestOS = vm.Guest.GuestFullName
             Else
                 newGuest.RunningGuestOS = ""
             End If
             If Not String.IsNullOrEmpty(vm.Config.GuestFullName) Then
-                newGuest.ConfiguredGuestOS = vm.Config.GuestFullName.ToString
+                newGuest.ConfiguredGuestOS = vm.Config.GuestFullName
             Else
                 newGuest.ConfiguredGuestOS = ""
             End If
@@ -347,7 +347,7 @@ Partial Public Class VMwareAgent
     Public Function checkForDisabledMethod(vm As VirtualMachine, DisableMethod As String) As Boolean
         Try
             If Not IsNothing(vm) Then
-                For Each st As String In vm.DisabledMethod.ToArray
+                For Each st As String In vm.DisabledMethod
                     If DisableMethod = st Then
                         Return True
                     End If
@@ -547,7 +547,7 @@ Partial Public Class VMwareAgent
                                     ' Only strings containing "." are kept, so plain IPv6
                                     ' addresses are dropped.
                                     If MyNIC.IpAddress(c).Contains(".") Then
-                                        MyIPAddress.Add(MyNIC.IpAddress(c).ToString)
+                                        MyIPAddress.Add(MyNIC.IpAddress(c))
                                     End If
 
                                 Next
@@ -584,7 +584,7 @@ Partial Public Class VMwareAgent
                         Dim MyNIC = VM.Guest.Net(i)
                         If Not IsNothing(MyNIC) Then
                             If Not String.IsNullOrEmpty(MyNIC.MacAddress) Then
-                                MymacAddress.Add(MyNIC.MacAddress.ToString)
+                                MymacAddress.Add(MyNIC.MacAddress)
                             End If
                         End If
                     Next

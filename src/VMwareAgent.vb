@@ -138,11 +138,11 @@ Partial Public Class VMwareAgent
         Catch ex As VimException
             ' Every failure collapses to Nothing. The caller only sees a failed login, and the
             ' cause arrives through the ErrorMessage event.
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
             Return Nothing
 
         Catch ex As Exception
-            RaiseEvent ErrorMessage(ex.Message.ToString)
+            RaiseEvent ErrorMessage(ex.Message)
             Return Nothing
 
         End Try
@@ -199,7 +199,7 @@ Partial Public Class VMwareAgent
                         End If
 
                     Catch ex As Net.WebException
-                        StatusMessage = ex.Message.ToString & " " & _SessionID
+                        StatusMessage = ex.Message & " " & _SessionID
                         RaiseEvent ErrorMessage(StatusMessage)
                         Return False
 
@@ -215,7 +215,7 @@ Partial Public Class VMwareAgent
                 Return False
             End If
         Catch ex As Exception
-            StatusMessage = ex.Message.ToString
+            StatusMessage = ex.Message
             RaiseEvent ErrorMessage(StatusMessage)
             Return False
 
@@ -269,7 +269,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in StartWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
+            result.StatusText = "Error in StartWindowsServiceInGuestByInstanceUUID : " & ex.Message
             Return result
         Finally
             vm = Nothing
@@ -322,7 +322,7 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
             result.Status = False
-            result.StatusText = ex.Message.ToString
+            result.StatusText = ex.Message
 
             Return result
 
@@ -355,7 +355,7 @@ Partial Public Class VMwareAgent
             Return result
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in StopWindowsServiceInGuestByInstanceUUID : " & ex.Message.ToString
+            result.StatusText = "Error in StopWindowsServiceInGuestByInstanceUUID : " & ex.Message
             Return result
         Finally
             vm = Nothing
@@ -405,7 +405,7 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
             result.Status = False
-            result.StatusText = ex.Message.ToString
+            result.StatusText = ex.Message
 
             Return result
 
@@ -467,7 +467,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in RunProcessInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in RunProcessInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             vm = Nothing
@@ -530,7 +530,7 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
             result.Status = False
-            result.StatusText = ex.Message.ToString
+            result.StatusText = ex.Message
 
             Return result
 
@@ -563,7 +563,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in StopRunningProcessInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in StopRunningProcessInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             vm = Nothing
@@ -618,7 +618,7 @@ Partial Public Class VMwareAgent
 
         Catch ex As Exception
             result.Status = False
-            result.StatusText = ex.Message.ToString
+            result.StatusText = ex.Message
 
             Return result
 
@@ -667,7 +667,7 @@ Partial Public Class VMwareAgent
             End If
         Catch ex As Exception
             result.Status = False
-            result.StatusText = "Error in CheckIfExistRunningProcessIDInGuestByInstanceUUID " & ex.Message.ToString
+            result.StatusText = "Error in CheckIfExistRunningProcessIDInGuestByInstanceUUID " & ex.Message
             Return result
         Finally
             vm = Nothing
