@@ -80,7 +80,6 @@ Partial Public Class VMwareAgent
         Dim processList As New List(Of vmProcessInfo)
         Dim gom As GuestOperationsManager = Nothing
         Dim cont As New NamePasswordAuthentication
-        Dim spec As New GuestProgramSpec
         Try
             If Not IsNothing(vm) Then
                 ' create guestopsmanager managers
@@ -206,7 +205,6 @@ Partial Public Class VMwareAgent
         Dim answer As New VMActionResult
         Dim gom As GuestOperationsManager = Nothing
         Dim cont As New NamePasswordAuthentication
-        Dim spec As New GuestProgramSpec
         Try
             If Not IsNothing(vm) Then
                 ' create guestopsmanager managers
@@ -265,7 +263,6 @@ Partial Public Class VMwareAgent
     End Function
 
     Public Function getFileInfoFromFileInGuestByInstanceUUID(ByVal InstanceUUID As String, ByVal Credential As DeviceCredential, ByVal Path As String) As RemoteFileInfo
-        Dim result As New VMActionResult
         Dim vmItem As VirtualMachine = Nothing
         Try
             If Not String.IsNullOrEmpty(InstanceUUID) Then
@@ -292,7 +289,6 @@ Partial Public Class VMwareAgent
     ''' exception, and these cases cannot be told apart.
     ''' </summary>
     Public Function getFileInfoFromFileInGuest(ByVal vm As VirtualMachine, ByVal Path As String, ByVal Cred As DeviceCredential) As GuestFileInfo
-        Dim answer As New VMActionResult
         Dim gom As GuestOperationsManager = Nothing
         Dim cont As New NamePasswordAuthentication
         Try
@@ -383,7 +379,6 @@ Partial Public Class VMwareAgent
         Dim answer As New VMActionResult
         Dim gom As GuestOperationsManager = Nothing
         Dim cont As New NamePasswordAuthentication
-        Dim spec As New GuestProgramSpec
         Try
             If Not IsNothing(vm) Then
                 ' create guestopsmanager managers
@@ -674,7 +669,6 @@ Partial Public Class VMwareAgent
         Dim answer As New VMActionResult
         Dim gom As GuestOperationsManager = Nothing
         Dim cont As New NamePasswordAuthentication
-        Dim spec As New GuestProgramSpec
         Dim fileList As New List(Of String)
         Try
             If Not IsNothing(vm) Then

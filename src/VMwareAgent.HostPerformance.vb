@@ -27,13 +27,11 @@ Partial Public Class VMwareAgent
                 Dim cpuUsage As Long = vHost.Summary.QuickStats.OverallCpuUsage * 1000
                 cpuUsage = cpuUsage * 1000
 
-                Dim reserved As Long = cpuMhz - cpuUsage
                 ' The "/" operator divides as Double, and the result is rounded to Integer
                 ' with banker's rounding. With 8 cores at 2.4 GHz and 2400 MHz in use: 2.4e9 /
                 ' (8 * 2.4e9) * 100 = 12.5, which becomes 12. Zero cores or zero Hz gives NaN
                 ' or Infinity, the Integer conversion throws, and the catch reports Loss 100.
                 Dim usagePercent As Integer = (cpuUsage / (cpuCore * cpuMhz)) * 100
-                Dim unusedPercent As Integer = 100 - usagePercent
 
 
                 FinalReturn.avgval = usagePercent
@@ -388,7 +386,6 @@ Partial Public Class VMwareAgent
     ''' </summary>
     Private Function getHostDirect(HostID As String) As HostSystem
         Dim HostCollection As New List(Of EntityViewBase)
-        Dim searchFilter As New Specialized.NameValueCollection
 
         Try
             HostCollection = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)

@@ -166,14 +166,12 @@ Partial Public Class VMwareAgent
     ''' called cold.
     ''' </summary>
     Public Function getvmGuestInfoOSTypeByInstanceUUID(ByVal InstanceUUID As String) As vmGuestInfoState
-        Dim Myguest As vmGuestInfoState
         Dim Myvm As VirtualMachine
         Try
             If Not isConnected() Then Login(_Server, _vmCredential)
             Myvm = getVMByInstanceUUID(InstanceUUID)
             If Not IsNothing(Myvm) Then
-                Myguest = getvmGuestInfoState(Myvm)
-                Return Myguest
+                Return getvmGuestInfoState(Myvm)
             Else
                 Return Nothing
             End If
@@ -181,7 +179,6 @@ Partial Public Class VMwareAgent
             Return Nothing
 
         Finally
-            Myguest = Nothing
             Myvm = Nothing
         End Try
     End Function
@@ -192,7 +189,6 @@ Partial Public Class VMwareAgent
     ''' </summary>
     Public Function getvmguestFamilyByInstanceUUID(ByVal InstanceUUID As String) As VMActionResult
         Dim Result = New VMActionResult
-        Dim Myguest As vmGuestInfoState
         Dim Myvm As VirtualMachine
         Try
             If Not isConnected() Then Login(_Server, _vmCredential)
@@ -218,19 +214,16 @@ Partial Public Class VMwareAgent
             Return Result
 
         Finally
-            Myguest = Nothing
             Myvm = Nothing
         End Try
     End Function
     Public Function getvmGuestInfostateByInstanceUUID(ByVal InstanceUUID As String) As vmGuestInfoState
-        Dim Myguest As vmGuestInfoState
         Dim Myvm As VirtualMachine
         Try
             If Not isConnected() Then Login(_Server, _vmCredential)
             Myvm = getVMByInstanceUUID(InstanceUUID)
             If Not IsNothing(Myvm) Then
-                Myguest = getvmGuestInfoState(Myvm)
-                Return Myguest
+                Return getvmGuestInfoState(Myvm)
             Else
                 Return Nothing
             End If
@@ -238,7 +231,6 @@ Partial Public Class VMwareAgent
             Return Nothing
 
         Finally
-            Myguest = Nothing
             Myvm = Nothing
         End Try
     End Function
@@ -430,9 +422,6 @@ Partial Public Class VMwareAgent
     ''' </summary>
     Public Function getVMVirtualDiskInformation(ByVal vmInstanceUUID As String) As List(Of Asset_HW_PhysicalDisk)
         Dim Asset_Hw_PD As New List(Of Asset_HW_PhysicalDisk)
-        Dim MyVMs As New List(Of EntityViewBase)
-        Dim MyGuests As New List(Of vmGuest)
-        Dim myFilter As New Specialized.NameValueCollection
         Try
             If Not isConnected() Then Login(_Server, _vmCredential)
             Dim MyVM = getVMByInstanceUUID(vmInstanceUUID)
@@ -441,13 +430,9 @@ Partial Public Class VMwareAgent
                     If TypeOf vmdevice Is VirtualDisk Then
                         Dim vmdisk As VirtualDisk = vmdevice
                         If Not IsNothing(vmdisk) Then
-                            Dim Size = vmdisk.CapacityInBytes.Value
-
-
-                            Dim Name = vmdisk.DeviceInfo.Label
                             Dim newVMDisk As New Asset_HW_PhysicalDisk
-                            newVMDisk.Name = Name
-                            newVMDisk.Size = Size
+                            newVMDisk.Size = vmdisk.CapacityInBytes.Value
+                            newVMDisk.Name = vmdisk.DeviceInfo.Label
                             Asset_Hw_PD.Add(newVMDisk)
                         End If
 
@@ -458,14 +443,6 @@ Partial Public Class VMwareAgent
             Return Asset_Hw_PD
         Catch ex As Exception
             Return Nothing
-        Finally
-            If Not IsNothing(MyVMs) Then
-                MyVMs = Nothing
-            End If
-            If Not IsNothing(MyGuests) Then
-                MyGuests = Nothing
-
-            End If
         End Try
     End Function
     ''' <summary>

@@ -575,7 +575,6 @@ Partial Public Class VMwareAgent
         Dim terminateResult As VMActionResult
         Dim gm As GuestOperationsManager
         Dim gnpa As New NamePasswordAuthentication
-        Dim gps As New GuestProgramSpec
         Try
             If Not IsNothing(vm) Then
                 gm = New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
