@@ -136,7 +136,7 @@ Partial Public Class VMwareAgent
     ''' partial list, never Nothing.
     ''' </summary>
     Public Function getPhysicalNicsFromHostByHostUUID(HostUUID As String) As List(Of SNMP_IfIndexOperationalStatus)
-        Dim SNMP_IfIndexOperationalStatus As List(Of SNMP_IfIndexOperationalStatus) = New List(Of SNMP_IfIndexOperationalStatus)
+        Dim myPnics As List(Of SNMP_IfIndexOperationalStatus) = New List(Of SNMP_IfIndexOperationalStatus)
         Dim VMHostSystem As HostSystem
         Try
             VMHostSystem = getHostByUUID(HostUUID)
@@ -178,16 +178,16 @@ Partial Public Class VMwareAgent
                         myPnic.NodePhysAddress = Pnic.Mac.ToString
                         myPnic.InterfaceType = SNMP_InterfaceType.ethernetCsmacd
 
-                        SNMP_IfIndexOperationalStatus.Add(myPnic)
+                        myPnics.Add(myPnic)
 
                     Next
                 End If
             End If
 
-            Return SNMP_IfIndexOperationalStatus
+            Return myPnics
         Catch ex As Exception
 
-            Return SNMP_IfIndexOperationalStatus
+            Return myPnics
         End Try
 
     End Function
